@@ -2,11 +2,10 @@ Imports TRIPCOMLib
 
 Friend Class frmMain
 
-    Private Declare Ansi Function TdbVersion Lib "tdb" (ByVal hTdb As Integer, ByRef lpcBaseVers As String, ByVal shMaxLenBaseVers As Short) As Integer
+    Private Declare Ansi Function TdbVersion Lib "tdb" (ByVal hTdb As Integer, ByVal lpcBaseVers As System.Text.StringBuilder, ByVal shMaxLenBaseVers As Short) As Integer
 
     Private Sub frmMain_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         Dim sVersion As String
-        Dim i As Short
 
         ' Just making sure we are connected.
         If g_pSession Is Nothing Then
@@ -19,17 +18,12 @@ Friend Class frmMain
         ' Display the version information for the database.
         ' This code will display the version number of the TRIP
         ' library.
-        sVersion = New String(Chr(0), 33)
-        ' The buffer is pre-filled to 33 characters and the same length is passed, so the library
+        Dim sbVersion As New System.Text.StringBuilder(33)
+        ' The buffer holds 33 characters and the same length is passed, so the library
         ' has that much room to write into.
-        Call TdbVersion(g_pSession.hTdb, sVersion, 33)
-        i = 1
-        ' Stop at the first NUL; e.g. "4.2" followed by NULs gives i = 4, so Left keeps 3
-        ' characters.
-        Do While Mid(sVersion, i, 1) <> Chr(0)
-            i = i + 1
-        Loop
-        sVersion = Microsoft.VisualBasic.Left(sVersion, i - 1)
+        Call TdbVersion(g_pSession.hTdb, sbVersion, 33)
+        ' The text comes back up to the first NUL.
+        sVersion = sbVersion.ToString()
         lblVersion.Text = "Connected to TRIP"
         If Len(sVersion) > 0 Then lblVersion.Text = lblVersion.Text & " v" & sVersion
 
@@ -61,12 +55,10 @@ Friend Class frmMain
         pDB.Open(0)
 
         g_pSession.Find(0, txtCondition.Text)
-        ' The list is cleared only when there are hits, so a search with none leaves the previous
-        ' results shown.
+        gridSearch.Items.Clear()
         If g_pSession.Hits Then
             pSearch = g_pSession.Search(0)
 
-            gridSearch.Items.Clear()
             For i = 1 To pSearch.RecordCount
                 pRecord = pSearch.Record(i)
 
