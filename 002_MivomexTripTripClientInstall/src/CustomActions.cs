@@ -110,9 +110,9 @@ namespace Mivomex.Trip.TripClient.Install
                     // them.
                     sb.AppendFormat("\\fcharset{0}",System.Text.Encoding.Default.CodePage);
                     sb.AppendFormat("\\uc1\\deff0");
-                    sb.Append("{\\fonttbl{\\f0\\fmodern Courier New\\fprq1\\pnfs20;"); //fmodern Courier New
-                    sb.Append("\\f1\\fswiss Helvetica\\fprq2\\pnfs32;");               //fswiss Helvetica
-                    sb.Append("}}\n");
+                    sb.Append("{\\fonttbl{\\f0\\fmodern Courier New\\fprq1\\pnfs20;}"); //fmodern Courier New
+                    sb.Append("{\\f1\\fswiss Helvetica\\fprq2\\pnfs32;}");               //fswiss Helvetica
+                    sb.Append("}\n");
 
                     if (this.exception != null)
                     {

@@ -347,14 +347,16 @@ namespace Mivomex.Trip.TripClient.Install
         throw new System.Configuration.Install.InstallException("Installation of TRIPclient requires administrator privileges."); // % install: /qn
       }
 
+      LoadParameters(true);                               // Load various parameters
+
       // If TRIPclient 2.x is already installed we'll refrain continuing the installation ...
       if (MsiHelper.IsTripClientInstalled)
       {
         // Also show the message...
         if (isunattended)
         {
-          // LoadParameters has not yet run in this method, so isunattended still holds its earlier
-          // value here.
+          // isunattended was set by LoadParameters above, so an unattended run fails instead of
+          // showing a box.
           throw new System.Configuration.Install.InstallException("Another version of TRIPclient is installed. Please uninstall it before proceeding."); // % install: /qn
         }
         else
