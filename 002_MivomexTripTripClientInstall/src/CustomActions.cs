@@ -79,7 +79,7 @@ namespace Mivomex.Trip.TripClient.Install
                         case '\r' : //ignore
                             break;
                         case '\n' :
-                            escaped.Append("\\line");
+                            escaped.Append("\\line ");
                             break;
                         case '\\' :
                         case '{' :
