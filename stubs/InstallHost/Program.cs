@@ -35,11 +35,15 @@ namespace InstallHost
         public static void Run(string[] args)
         {
             Assembly assembly = Assembly.LoadFrom(args[0]);
-            // Mono's InstallContext keeps the leading slash in a key, so it is taken off here.
-            string[] parameters = new string[args.Length - 1];
+            // Mono's InstallContext would keep the slash in each key and lower-case the values, so
+            // the parameters are put in here: "/KEY=VALUE" as KEY, and "/KEY" alone as "true".
+            InstallContext context = new InstallContext();
             for (int i = 1; i < args.Length; i++)
-                parameters[i - 1] = args[i].TrimStart('/');
-            bool uninstall = Array.IndexOf(parameters, "u") >= 0;
+            {
+                string[] parameter = args[i].TrimStart('/').Split(new char[] { '=' }, 2);
+                context.Parameters[parameter[0]] = parameter.Length == 2 ? parameter[1] : "true";
+            }
+            bool uninstall = context.Parameters.ContainsKey("u");
 
             foreach (Type type in assembly.GetTypes())
             {
@@ -48,7 +52,7 @@ namespace InstallHost
                     continue;
 
                 Installer installer = (Installer)Activator.CreateInstance(type);
-                installer.Context = new InstallContext(null, parameters);
+                installer.Context = context;
                 IDictionary state = new Hashtable();
                 if (uninstall)
                 {
