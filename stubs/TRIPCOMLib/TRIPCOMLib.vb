@@ -6,7 +6,7 @@
 
 Public Class TdbSession
     Private Const TDB_LOGON_REFUSED As Integer = 10
-    Private Const TDB_NO_SUCH_DATABASE As Integer = 20
+    Friend Const TDB_NO_SUCH_DATABASE As Integer = 20
     Private Const TDB_NO_OPEN_DATABASE As Integer = 21
     Private Const TDB_EMPTY_CONDITION As Integer = 30
     Private Const TDB_SYNTAX_ERROR As Integer = 31
@@ -71,10 +71,6 @@ Public Class TdbSession
         Return New Database(Me, Name)
     End Function
 
-    Friend Sub NoSuchDatabase(ByVal Name As String)
-        Fail(TDB_NO_SUCH_DATABASE, "Database " & Name & " does not exist")
-    End Sub
-
     ' Runs a CCL command "FIND word [AND word]..." over the open database: a record is a hit when
     ' each word stands as a whole word in one of its fields, case ignored. Options: none are
     ' defined, pass 0.
@@ -125,7 +121,7 @@ Public Class Database
     ' reading is offered, pass 0.
     Public Sub Open(ByVal Mode As Integer)
         Dim sFile As String = TdbSession.DataFile(m_Name & ".tdb")
-        If Not File.Exists(sFile) Then m_Session.NoSuchDatabase(m_Name)
+        If Not File.Exists(sFile) Then m_Session.Fail(TdbSession.TDB_NO_SUCH_DATABASE, "Database " & m_Name & " does not exist")
 
         Dim sLines() As String = File.ReadAllLines(sFile)
         Dim sFieldNames() As String = sLines(0).Split(vbTab)
