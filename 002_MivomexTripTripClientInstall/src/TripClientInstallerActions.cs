@@ -362,9 +362,8 @@ namespace Mivomex.Trip.TripClient.Install
         else
         {
           string logmessage = "Another version of TRIPclient is installed.\r\nPlease uninstall it before proceeding.";
-          // The dialog offers only OK, so when OK is returned installation continues despite the
-          // other version.
-          if (DialogResult.OK != TopMessageBox.Show(logmessage, "Uninstallation Required", MessageBoxButtons.OK, MessageBoxIcon.Hand, MessageBoxDefaultButton.Button1))
+          // OK continues despite the other version; Cancel aborts the installation.
+          if (DialogResult.OK != TopMessageBox.Show(logmessage, "Uninstallation Required", MessageBoxButtons.OKCancel, MessageBoxIcon.Hand, MessageBoxDefaultButton.Button1))
           {
             throw new System.Configuration.Install.InstallException("Installation aborted as per user request.");
           }
