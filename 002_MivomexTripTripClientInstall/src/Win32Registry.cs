@@ -224,12 +224,17 @@ internal class Win32Registry
       RegGetValueType(hkey, inPropertyName, 0, ref proptype, IntPtr.Zero, IntPtr.Zero);
       if ( (proptype == REG_VALUE_TYPE.REG_SZ) || (proptype == REG_VALUE_TYPE.REG_EXPAND_SZ) )
       {
-        // Values longer than the 1024-byte buffer are not read completely and the result is not
-        // checked.
+        // A value longer than the 1024-byte buffer gives ERROR_MORE_DATA (234) and the size it
+        // needs, and is read again into a buffer of that size.
         System.Text.StringBuilder sb = new System.Text.StringBuilder(1024);
         sizelookup = 1024;
-        RegQueryValueEx(hkey, inPropertyName, 0, ref proptype, sb, ref sizelookup);
-        return sb.ToString();
+        result = RegQueryValueEx(hkey, inPropertyName, 0, ref proptype, sb, ref sizelookup);
+        if (result == 234)
+        {
+          sb = new System.Text.StringBuilder((int)sizelookup);
+          result = RegQueryValueEx(hkey, inPropertyName, 0, ref proptype, sb, ref sizelookup);
+        }
+        return result == 0 ? sb.ToString() : null;
       }
       else if (proptype == REG_VALUE_TYPE.REG_DWORD)
       {
@@ -462,9 +467,9 @@ private static string[] GetRegSubKeys(Win32RegHive inHive, string inKeyName, Win
         
       if (result == 0)
       {
-        // cbData must be a byte count, but Length gives characters, so the value's byte size is
-        // counted in characters here.
-        result = RegSetValueEx(hkey, inPropertyName, 0, REG_VALUE_TYPE.REG_SZ, inPropertyValue, (uint)inPropertyValue.Length);
+        // cbData is the byte count of the ANSI string the value is marshalled to, with its
+        // terminating nul.
+        result = RegSetValueEx(hkey, inPropertyName, 0, REG_VALUE_TYPE.REG_SZ, inPropertyValue, (uint)(System.Text.Encoding.Default.GetByteCount(inPropertyValue) + 1));
         if (result != 0)
         {
           throw new System.Configuration.Install.InstallException(String.Format("Unable to write value {0} to registry key {1}. {2}", inPropertyName, inKeyName, Win32Error.GetLastMessage(result)));
