@@ -105,10 +105,10 @@ namespace Mivomex.Trip.TripClient.Install
                     StringBuilder sb = new StringBuilder();
 
                     sb.Append("{\\rtf1\\ansi");
-                    // The ANSI code page of this machine is written as the charset, so non-ASCII
-                    // characters in the messages are read with the same code page that produced
-                    // them.
-                    sb.AppendFormat("\\fcharset{0}",System.Text.Encoding.Default.CodePage);
+                    // The ANSI code page of this machine is written as the document's code page,
+                    // so non-ASCII characters in the messages are read with the same code page
+                    // that produced them.
+                    sb.AppendFormat("\\ansicpg{0}",System.Text.Encoding.Default.CodePage);
                     sb.AppendFormat("\\uc1\\deff0");
                     sb.Append("{\\fonttbl{\\f0\\fmodern Courier New\\fprq1\\pnfs20;}"); //fmodern Courier New
                     sb.Append("{\\f1\\fswiss Helvetica\\fprq2\\pnfs32;}");               //fswiss Helvetica
@@ -314,7 +314,7 @@ namespace Mivomex.Trip.TripClient.Install
         {
             try
             {
-                System.IO.FileStream fs = new System.IO.FileStream(filename, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write);
+                System.IO.FileStream fs = new System.IO.FileStream(filename, System.IO.FileMode.Create, System.IO.FileAccess.Write);
                 System.IO.StreamWriter sw = new System.IO.StreamWriter(fs);
                 sw.WriteLine();
                 sw.WriteLine("[INSTALL LOG: " + DateTime.Now.ToString() + "]");
@@ -521,7 +521,7 @@ namespace Mivomex.Trip.TripClient.Install
             int exitCode = p.ExitCode;
             p.Close();
 
-            return exitCode != 0 ? true : false;
+            return exitCode == 0 ? true : false;
         }
     }
 
@@ -814,9 +814,10 @@ namespace Mivomex.Trip.TripClient.Install
 
             foreach (string line in allLines)
             {
-                // A line counts as already present if, after leading whitespace, it starts with
-                // servicename. When a line is found, the file is left untouched.
-                if (line.TrimStart().StartsWith(servicename))
+                // A line counts as already present if its first field, after leading whitespace,
+                // is servicename. When a line is found, the file is left untouched.
+                string[] fields = line.Split((char[])null, StringSplitOptions.RemoveEmptyEntries);
+                if (fields.Length > 0 && fields[0] == servicename)
                 {
                     found = true;
                     break;
