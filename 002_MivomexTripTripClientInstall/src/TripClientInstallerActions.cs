@@ -130,21 +130,21 @@ namespace Mivomex.Trip.TripClient.Install
 
       // Unattended is marked if install:/qn (or similar) is used
       // It is also set if install:/quiet is used...
-      int unisuallvl = 4;
+      int uilevel = 4;
       // A missing or non-numeric UILevel counts as 4, which is treated as interactive.
       if (Context.Parameters.ContainsKey("UILevel"))
       {
-        string uisuallvlstring = Context.Parameters["UILevel"];
+        string uilevelstring = Context.Parameters["UILevel"];
 
-        if (int.TryParse(uisuallvlstring, out unisuallvl) == false)
+        if (int.TryParse(uilevelstring, out uilevel) == false)
         {
-          unisuallvl = 4;
+          uilevel = 4;
         }
       }
 
 
       // UILevel 3 or less means basic or no user interface
-      isunattended = unisuallvl <= 3;
+      isunattended = uilevel <= 3;
     }
 
     #endregion
