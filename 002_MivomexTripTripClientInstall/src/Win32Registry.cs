@@ -44,7 +44,7 @@ internal enum Win32RegSAM : int
   WOW64_Res         = 0x0300,
 
   Delete            = 0x00010000,
-  StandadRightsRead = 0x00020000,
+  StandardRightsRead = 0x00020000,
 
   // 0x00020000 | KEY_QUERY_VALUE |KEY_ENUMERATE_SUB_KEYS |KEY_NOTIFY
   Read              = 0x00020019,
@@ -210,7 +210,7 @@ internal class Win32Registry
     {
       int result;
       // Read rights only, so a lookup does not require write access to the key.
-      Int32 samopen = (Int32)Win32RegSAM.StandadRightsRead | (Int32)Win32RegSAM.QueryValue | (Int32)Win32RegSAM.EnumerateSubKeys | (int)in32or64key;
+      Int32 samopen = (Int32)Win32RegSAM.StandardRightsRead | (Int32)Win32RegSAM.QueryValue | (Int32)Win32RegSAM.EnumerateSubKeys | (int)in32or64key;
       result = RegOpenKeyEx(inHive.Id, inKeyName, 0, samopen, out hkey);
       if (result != 0)
       {
@@ -305,7 +305,7 @@ private static string[] GetRegSubKeys(Win32RegHive inHive, string inKeyName, Win
     int result;
     // A missing key returns null, just like a key with no sub-keys, so callers cannot tell the two
     // apart.
-    Int32 samopen = (Int32)Win32RegSAM.StandadRightsRead | (Int32)Win32RegSAM.QueryValue | (Int32)Win32RegSAM.EnumerateSubKeys | (Int32)Win32RegSAM.Notify | (int)in32or64key;
+    Int32 samopen = (Int32)Win32RegSAM.StandardRightsRead | (Int32)Win32RegSAM.QueryValue | (Int32)Win32RegSAM.EnumerateSubKeys | (Int32)Win32RegSAM.Notify | (int)in32or64key;
     result = RegOpenKeyEx(inHive.Id, inKeyName, 0, samopen, out hkey);
     if (result != 0)
     {
@@ -447,7 +447,7 @@ private static string[] GetRegSubKeys(Win32RegHive inHive, string inKeyName, Win
       int result;
       uint disposition = 0;
       // SetValue is always requested; CreateSubKey is added only when the key may be created.
-      Int32 samopen = (Int32)Win32RegSAM.StandadRightsRead | (Int32)Win32RegSAM.SetValue | (int)in32or64key;
+      Int32 samopen = (Int32)Win32RegSAM.StandardRightsRead | (Int32)Win32RegSAM.SetValue | (int)in32or64key;
       if (inCreateKey)
       {
         samopen |= (Int32)Win32RegSAM.CreateSubKey;
@@ -506,7 +506,7 @@ private static string[] GetRegSubKeys(Win32RegHive inHive, string inKeyName, Win
     {
       int result;
       uint disposition = 0;
-      Int32 samopen = (Int32)Win32RegSAM.StandadRightsRead | (Int32)Win32RegSAM.SetValue | (int)in32or64key;
+      Int32 samopen = (Int32)Win32RegSAM.StandardRightsRead | (Int32)Win32RegSAM.SetValue | (int)in32or64key;
       if (inCreateKey)
       {
         samopen |= (Int32)Win32RegSAM.CreateSubKey;
@@ -594,7 +594,7 @@ private static string[] GetRegSubKeys(Win32RegHive inHive, string inKeyName, Win
       int result;
       // Delete is requested on the parent; the view flag must also be passed to RegDeleteKeyEx
       // below.
-      Int32 samopen = (Int32)Win32RegSAM.Delete | (Int32)Win32RegSAM.StandadRightsRead | (Int32)Win32RegSAM.SetValue | (int)in32or64key;
+      Int32 samopen = (Int32)Win32RegSAM.Delete | (Int32)Win32RegSAM.StandardRightsRead | (Int32)Win32RegSAM.SetValue | (int)in32or64key;
       result = RegOpenKeyEx(inHive.Id, parentKeyName, 0, samopen, out hkey);
       switch (result)
       {
@@ -683,7 +683,7 @@ private static string[] GetRegSubKeys(Win32RegHive inHive, string inKeyName, Win
     {
       int result;
       // SetValue access is enough to delete a value; Delete is only needed for deleting keys.
-      Int32 samopen = (Int32)Win32RegSAM.StandadRightsRead | (Int32)Win32RegSAM.SetValue | (int)in32or64key;
+      Int32 samopen = (Int32)Win32RegSAM.StandardRightsRead | (Int32)Win32RegSAM.SetValue | (int)in32or64key;
       result = RegOpenKeyEx(inHive.Id, parentKeyName, 0, samopen, out hkey);
       switch (result)
       {
