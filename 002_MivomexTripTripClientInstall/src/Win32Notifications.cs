@@ -10,7 +10,7 @@ namespace Mivomex.Trip.TripClient.Install
 internal class Win32Notifications
 {
   [DllImport("user32.dll", EntryPoint="SendMessageTimeout", CharSet=CharSet.Auto, SetLastError=true)]
-  internal static extern UInt32 SendMessageTimeoutText (UInt32 hWnd, int Msg, int countOfChars, string text, SendMessageTimeoutFlags flags, UInt32 uTImeoutj, out IntPtr result);
+  internal static extern UInt32 SendMessageTimeoutText (UInt32 hWnd, int Msg, int countOfChars, string text, SendMessageTimeoutFlags flags, UInt32 uTimeout, out IntPtr result);
 
   internal enum SendMessageTimeoutFlags : int
   {
@@ -44,12 +44,12 @@ internal class Win32Notifications
     IntPtr result;
 
     // Get last entry
-    int afterlastslash = keyname.LastIndexOf('\\');
+    int lastslash = keyname.LastIndexOf('\\');
     // A key name starting with a backslash (position 0) is sent unchanged, including the
     // backslash.
-    if (afterlastslash > 0)
+    if (lastslash > 0)
     {
-      name = keyname.Substring(afterlastslash+1);
+      name = keyname.Substring(lastslash+1);
     }
     else
     {
