@@ -58,8 +58,6 @@ internal class Win32Error
     uint   nResultCode = FormatMessage(FORMAT_MESSAGE_ALLOCATE_BUFFER | FORMAT_MESSAGE_FROM_SYSTEM | FORMAT_MESSAGE_IGNORE_INSERTS, IntPtr.Zero, (uint)nLastError, 0, ref pLocalBuffer, 0, IntPtr.Zero);
     if (nResultCode == 0)
     {
-      // The code of the FormatMessage failure is read but not returned; callers get only null.
-      int nLocalError = Marshal.GetLastWin32Error();
       return null;
     }
 
