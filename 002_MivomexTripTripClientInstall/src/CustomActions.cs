@@ -58,7 +58,7 @@ namespace Mivomex.Trip.TripClient.Install
 
             public Level Level { get { return level; } }
             public string Message{get { return message; }}
-            public bool HasDetails{get {if (this.exception == null) return false;else{ return true;}}}
+            public bool HasDetails{get { return this.exception != null; }}
         
             /// <summary>
             /// Writes a bold heading followed by the content in the plain font. Backslashes and
@@ -72,7 +72,7 @@ namespace Mivomex.Trip.TripClient.Install
                 sb.Append("\n\\line\\par} ");
 
                 StringBuilder escaped = new StringBuilder();
-                foreach (char c in content.ToCharArray())
+                foreach (char c in content)
                 {
                     switch (c)
                     {
@@ -109,7 +109,7 @@ namespace Mivomex.Trip.TripClient.Install
                     // so non-ASCII characters in the messages are read with the same code page
                     // that produced them.
                     sb.AppendFormat("\\ansicpg{0}",System.Text.Encoding.Default.CodePage);
-                    sb.AppendFormat("\\uc1\\deff0");
+                    sb.Append("\\uc1\\deff0");
                     sb.Append("{\\fonttbl{\\f0\\fmodern Courier New\\fprq1\\pnfs20;}"); //fmodern Courier New
                     sb.Append("{\\f1\\fswiss Helvetica\\fprq2\\pnfs32;}");               //fswiss Helvetica
                     sb.Append("}\n");
@@ -521,7 +521,7 @@ namespace Mivomex.Trip.TripClient.Install
             int exitCode = p.ExitCode;
             p.Close();
 
-            return exitCode == 0 ? true : false;
+            return exitCode == 0;
         }
     }
 
@@ -598,7 +598,7 @@ namespace Mivomex.Trip.TripClient.Install
         }
 
         /// <summary>
-        /// Adds the patchElement to the end of the Path member.
+        /// Adds the pathElement to the end of the Path member.
         /// </summary>
         /// <param name="pathElement"></param>
         public void Add(string pathElement)
