@@ -17,7 +17,7 @@ Module tdbDemo1Mod
             ' Case is ignored only when both values are strings; any other pair uses plain
             ' equality.
             If VarType(Item) = VarType(items(i)) And VarType(Item) = VariantType.String Then
-                If StrComp(Item, items(i), 1) = 0 Then
+                If StrComp(Item, items(i), CompareMethod.Text) = 0 Then
                     InSet = True
                     Exit Function
                 End If
@@ -34,9 +34,9 @@ Module tdbDemo1Mod
         If Err.Number > -100000 Then
             GetErrCode = Err.Number
         Else
-            ' Adds 2147221504, so -2147221503 becomes 1; numbers above -100000 pass through
-            ' unchanged.
-            GetErrCode = Err.Number - -2147221504
+            ' Takes off vbObjectError, so vbObjectError + 1 becomes 1; numbers above -100000 pass
+            ' through unchanged.
+            GetErrCode = Err.Number - vbObjectError
         End If
     End Function
 End Module
